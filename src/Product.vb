@@ -8,6 +8,11 @@ Partial Public Class Product
     Private mstrEndID As String = Chr(255)
     Private mstrProductName As String = ""
 
+    ' Chr(255) takes the ANSI code page, which .NET has only once its code pages are registered.
+    Shared Sub New()
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
+    End Sub
+
     Public WriteOnly Property BegID() As String
         Set(ByVal Value As String)
             mstrBegID = Value
