@@ -233,7 +233,7 @@ Public Class AutoVouc
                         ' the previous row must be removed before these are added again.
                         .Parameters.Clear()
                         .Parameters.Add(New SqlParameter("@SourceID", SqlDbType.NVarChar, 10))
-                        .Parameters.Add(New SqlParameter("@VoucDate", SqlDbType.NVarChar, 8))
+                        .Parameters.Add(New SqlParameter("@VoucDate", SqlDbType.NVarChar, 10))
                         .Parameters("@SourceID").Value = tmpstrSourceID.ToString
                         .Parameters("@VoucDate").Value = tmpstrDate
                         ' Each row runs in its own call with no transaction around the loop. A
@@ -287,7 +287,7 @@ Public Class AutoVouc
                         .CommandType = CommandType.StoredProcedure
                         .Parameters.Clear()
                         .Parameters.Add(New SqlParameter("@SourceID", SqlDbType.NVarChar, 10))
-                        .Parameters.Add(New SqlParameter("@VoucDate", SqlDbType.NVarChar, 8))
+                        .Parameters.Add(New SqlParameter("@VoucDate", SqlDbType.NVarChar, 10))
                         .Parameters("@SourceID").Value = tmpstrSourceID.ToString
                         .Parameters("@VoucDate").Value = tmpstrDate
                         .ExecuteNonQuery()
@@ -332,7 +332,7 @@ Public Class AutoVouc
                         .CommandType = CommandType.StoredProcedure
                         .Parameters.Clear()
                         .Parameters.Add(New SqlParameter("@SourceID", SqlDbType.NVarChar, 10))
-                        .Parameters.Add(New SqlParameter("@VoucDate", SqlDbType.NVarChar, 8))
+                        .Parameters.Add(New SqlParameter("@VoucDate", SqlDbType.NVarChar, 10))
                         .Parameters("@SourceID").Value = tmpstrSourceID.ToString
                         .Parameters("@VoucDate").Value = tmpstrDate
                         .ExecuteNonQuery()
