@@ -6,12 +6,17 @@ Public Class dsProduct
 
     Public Sub New()
         Dim tbl As DataTable = Tables.Add("Product")
-        For Each strName As String In New String() {"ProductID", "ProductName", "UserNo", "ModUser", "Unit", "Notes", "HProductID", "HItemSpec"}
-            tbl.Columns.Add(strName, GetType(String))
-        Next
-        For Each strName As String In New String() {"SafeStock", "Quantity", "Price"}
-            tbl.Columns.Add(strName, GetType(Decimal))
-        Next
+        tbl.Columns.Add("ProductID", GetType(String))
+        tbl.Columns.Add("ProductName", GetType(String))
+        tbl.Columns.Add("SafeStock", GetType(Decimal))
+        tbl.Columns.Add("Quantity", GetType(Decimal))
+        tbl.Columns.Add("Price", GetType(Decimal))
+        tbl.Columns.Add("UserNo", GetType(String))
+        tbl.Columns.Add("ModUser", GetType(String))
+        tbl.Columns.Add("Unit", GetType(String))
+        tbl.Columns.Add("Notes", GetType(String))
+        tbl.Columns.Add("HProductID", GetType(String))
+        tbl.Columns.Add("HItemSpec", GetType(String))
         tbl.Columns.Add("LastPurchaseDate", GetType(Date))
         tbl.Columns.Add("LastDeliveryDate", GetType(Date))
         tbl.PrimaryKey = New DataColumn() {tbl.Columns("ProductID")}
