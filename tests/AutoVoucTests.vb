@@ -9,8 +9,9 @@ Public Class AutoVoucTests
         CultureInfo.CurrentCulture = New CultureInfo("zh-TW")
         oVouc = New AutoVouc
         Query("DELETE FROM AccVoucMaster; DELETE FROM PurchaseMaster; DELETE FROM DeliveryMaster; DELETE FROM AccountPayableMaster")
-        Query("INSERT INTO PurchaseMaster VALUES (@p0, '1', @p1, 'S001', 100, 5, 105), (@p2, '2', @p3, 'S001', 20, 1, 21), (@p4, '1', @p5, 'S001', 7, 0, 7)",
-              "P001", #12/1/2026#, "P002", #12/16/2026#, "P003", #12/20/2026#)
+        Insert("PurchaseMaster", "P001", "1", #12/1/2026#, "S001", 100D, 5D, 105D)
+        Insert("PurchaseMaster", "P002", "2", #12/16/2026#, "S001", 20D, 1D, 21D)
+        Insert("PurchaseMaster", "P003", "1", #12/20/2026#, "S001", 7D, 0D, 7D)
     End Sub
 
     ' Each voucher as "number date source: account debit/credit; ...", by number, lines by amount.
@@ -40,7 +41,8 @@ Public Class AutoVoucTests
         oVouc.EndID = "P002"
         Assert.Equal(0, oVouc.CreateDataSet_Purchase().Tables(0).Rows.Count)
 
-        Query("INSERT INTO DeliveryMaster (DeliveryID, DeliveryProperty, DeliveryDate) VALUES (@p0, '1', @p1), (@p2, '2', @p1)", "D001", #12/16/2026#, "D002")
+        Insert("DeliveryMaster", "D001", "1", #12/16/2026#, "C001", 0D, 0D, 0D)
+        Insert("DeliveryMaster", "D002", "2", #12/16/2026#, "C001", 0D, 0D, 0D)
         oVouc.PurchaseProperty = "2"
         oVouc.BegID = "D001"
         oVouc.EndID = "D009"
@@ -62,7 +64,8 @@ Public Class AutoVoucTests
 
     <Fact>
     Public Sub VouchersOfSalesAndAReturn()
-        Query("INSERT INTO DeliveryMaster VALUES (@p0, '1', @p1, 'C001', 200, 10, 210), (@p2, '2', @p1, 'C001', 40, 2, 42)", "D001", #1/5/2010#, "D002")
+        Insert("DeliveryMaster", "D001", "1", #1/5/2010#, "C001", 200D, 10D, 210D)
+        Insert("DeliveryMaster", "D002", "2", #1/5/2010#, "C001", 40D, 2D, 42D)
         Assert.True(oVouc.RunStoreProcedure2())
         Assert.Equal("990105001 2010-01-05 D001: 應收帳款 210.00/0.00; 銷貨收入 0.00/200.00; 銷項稅額 0.00/10.00 | " &
                      "990105002 2010-01-05 D002: 銷貨收入 40.00/0.00; 銷項稅額 2.00/0.00; 應收帳款 0.00/42.00", Vouchers())
@@ -70,7 +73,7 @@ Public Class AutoVoucTests
 
     <Fact>
     Public Sub VouchersOfPayments()
-        Query("INSERT INTO AccountPayableMaster VALUES (@p0, @p1, 'S001', 10, 20, 1, 30, 0, 2)", "Y001", #12/16/2026#)
+        Insert("AccountPayableMaster", "Y001", #12/16/2026#, "S001", 10D, 20D, 1D, 30D, 0D, 2D)
         Assert.True(oVouc.RunStoreProcedure3())
         Assert.Equal("1151216001 2026-12-16 Y001: 應付帳款 63.00/0.00; 銀行存款 0.00/30.00; 應付票據 0.00/20.00; 現金 0.00/10.00; 其他 0.00/2.00; 進貨折讓 0.00/1.00", Vouchers())
     End Sub

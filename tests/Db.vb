@@ -15,4 +15,8 @@ Module Db
         Return dt
     End Function
 
+    Public Sub Insert(ByVal strTable As String, ByVal ParamArray values As Object())
+        Query("INSERT INTO " & strTable & " VALUES (" & String.Join(", ", values.Select(Function(value, i) "@p" & i)) & ")", values)
+    End Sub
+
 End Module

@@ -8,7 +8,7 @@ Public Class GetDataTests
     Public Sub New()
         Query("DELETE FROM DeliveryDetail; DELETE FROM DeliveryMaster; DELETE FROM Product; DELETE FROM Customer; DELETE FROM Supplier; DELETE FROM SalesMan; DELETE FROM PurchaseMaster")
         Query("INSERT INTO Product (ProductID, ProductName, Unit, Price, Quantity) VALUES (@p0, @p1, @p2, @p3, @p4)", "A001", "螺絲", "盒", 12.5D, 30D)
-        Query("INSERT INTO Customer (CustomerID, CustomerName, UnifyNo, DeliveryAddress) VALUES (@p0, @p1, @p2, @p3), (@p4, @p5, @p2, NULL)", "C001", "大同公司", "12345678", "台北市中山路1號", "C002", "小林商行")
+        Query("INSERT INTO Customer (CustomerID, CustomerName, UnifyNo, DeliveryAddress) VALUES (@p0, @p1, @p2, @p3), (@p4, @p5, @p2, @p6)", "C001", "大同公司", "12345678", "台北市中山路1號", "C002", "小林商行", DBNull.Value)
         Query("INSERT INTO Supplier (SupplierID, SupplierName, UnifyNo) VALUES (@p0, @p1, @p2)", "S001", "永豐五金", "87654321")
         Query("INSERT INTO SalesMan (SalesManID, ChineseName) VALUES (@p0, @p1)", "M001", "王小明")
     End Sub
@@ -16,7 +16,8 @@ Public Class GetDataTests
     <Fact>
     Public Sub ProductNameUnitPriceAndStock()
         Query("INSERT INTO DeliveryMaster (DeliveryID, DeliveryDate, CustomerID) VALUES (@p0, @p1, @p2), (@p3, @p4, @p2)", "D001", #1/5/2026#, "C001", "D002", #2/5/2026#)
-        Query("INSERT INTO DeliveryDetail VALUES (@p0, @p1, 1, 11), (@p2, @p1, 1, 10.5)", "D001", "A001", "D002")
+        Insert("DeliveryDetail", "D001", "A001", 1D, 11D)
+        Insert("DeliveryDetail", "D002", "A001", 1D, 10.5D)
 
         Assert.Equal(New String() {"螺絲", "盒", "12.50", "30.00"}, oData.GetProductName("A001"))
         Assert.Equal(New String() {"螺絲", "盒", "12.50", "30.00", "10.50"}, oData.GetProductName_new("A001", "C001"))

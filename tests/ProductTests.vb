@@ -38,12 +38,15 @@ Public Class ProductTests
         tbl.Rows.Find("A01").Delete()
         tbl.Rows.Find("A02")("ProductID") = "A20"
         tbl.Rows.Find("A03")("Price") = 9.5D
+        tbl.Rows.Find("A03")("Notes") = "中文備註"
         tbl.Rows.Add("A04", "墊片")
 
         Assert.True(oProduct.UpdateData(ds))
         Assert.Equal("", oProduct.GetMessage(True))
         Assert.Equal("A03,A04,A20", Codes(Query("SELECT ProductID FROM Product ORDER BY ProductID")))
-        Assert.Equal(9.5D, CDec(Query("SELECT Price FROM Product WHERE ProductID = @p0", "A03").Rows(0)(0)))
+        Dim saved As DataRow = Query("SELECT Price, Notes FROM Product WHERE ProductID = @p0", "A03").Rows(0)
+        Assert.Equal(9.5D, CDec(saved("Price")))
+        Assert.Equal("中文備註", CStr(saved("Notes")))
     End Sub
 
     <Fact>
