@@ -46,6 +46,9 @@ Public Class GetDataTests
     Public Sub CustomerByCodeAndByUnifyNo()
         Dim strID As String = "C001"
         Assert.Equal("大同公司", oData.GetCustomerData(strID, "CustomerName"))
+        strID = "C999"
+        Assert.Equal("", oData.GetCustomerData(strID, "CustomerName"))
+        Assert.Equal("C999", strID)
         Dim reader As SqlDataReader = oData.GetCustomerData("C002")
         Assert.True(reader.Read())
         Assert.Equal("小林商行", CStr(reader("CustomerName")))

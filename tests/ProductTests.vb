@@ -77,10 +77,10 @@ Public Class ProductTests
         Dim oProduct As New Product
         Assert.Equal(New String() {"0001", "", ""}, oProduct.AddProductID(""))
         Assert.Equal("AB00000000", oProduct.AddProductID("AB")(0))
-        AddProducts("A0009", "A99", "B7")
+        AddProducts("A0009", "A99", "CX")
         Assert.Equal(New String() {"A0010", "螺絲A0009", "個"}, oProduct.AddProductID("A0"))
         Assert.Equal("A100", oProduct.AddProductID("A9")(0))
-        Assert.Equal("B8", oProduct.AddProductID(" ")(0))
+        Assert.Equal("CX1", oProduct.AddProductID(" ")(0))
     End Sub
 
     <Fact>

@@ -38,7 +38,7 @@ Public Class TdsSession
                 End Select
                 data = ReadMessage(bType)
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
         Finally
             If _db IsNot Nothing Then _db.Dispose()
             _client.Close()
