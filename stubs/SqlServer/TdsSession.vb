@@ -19,6 +19,7 @@ Public Class TdsSession
 
     Public Sub New(ByVal client As TcpClient, ByVal mariaDb As String)
         _client = client
+        _client.NoDelay = True
         _stream = client.GetStream()
         _mariaDb = mariaDb
     End Sub
