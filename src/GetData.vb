@@ -46,7 +46,7 @@ Public Class GetData
                 Select Case CStr(sqlDR.GetFieldType(i).Name)
                     Case "Decimal", "Double", "Single"
                         If Not sqlDR.IsDBNull(i) Then
-                            If Not IsNothing(sqlDR.GetDecimal(i)) Then
+                            If Not IsNothing(sqlDR.GetValue(i)) Then
                                 ' Item returns an Object, and assigning it to a String converts it
                                 ' to text using the current culture.
                                 strName(i) = sqlDR.Item(i)
@@ -97,7 +97,7 @@ Public Class GetData
                 Select Case CStr(sqlDR.GetFieldType(i).Name)
                     Case "Decimal", "Double", "Single"
                         If Not sqlDR.IsDBNull(i) Then
-                            If Not IsNothing(sqlDR.GetDecimal(i)) Then
+                            If Not IsNothing(sqlDR.GetValue(i)) Then
                                 strName(i) = sqlDR.Item(i)
                             End If
                         End If
@@ -162,13 +162,15 @@ Public Class GetData
                 strFieldData = CStr(SDR(strFieldName)).Trim
             End If
         End If
+        SDR.Close()
         Return strFieldData
 
     End Function
 
     ''' <summary>
     ''' The reader is returned while its connection is still open, because a SqlDataReader reads
-    ''' over its open connection. The caller reads the rows from it.
+    ''' over its open connection. The caller reads the rows from it, and closing it closes the
+    ''' connection.
     ''' </summary>
     Function GetSupplierData(ByVal strID As String) As SqlDataReader
         ' Create  objects
@@ -185,7 +187,7 @@ Public Class GetData
         sqlCmd.Parameters("@SupplierID").Value = strID
 
         ' Execute command and retrieve results   
-        Dim myReader As SqlDataReader = sqlCmd.ExecuteReader()
+        Dim myReader As SqlDataReader = sqlCmd.ExecuteReader(CommandBehavior.CloseConnection)
 
         Return myReader
 
@@ -215,6 +217,9 @@ Public Class GetData
 
         ' Execute command and retrieve results   
         sqlDA.Fill(sqlDS)
+
+        ' Close data connection  
+        sqlCon.Close()
         GetSupplierData2 = sqlDS
     End Function
 
@@ -236,6 +241,7 @@ Public Class GetData
 
             End If
         End If
+        CDR.Close()
         Return strFieldData
 
     End Function
@@ -255,7 +261,7 @@ Public Class GetData
         sqlCmd.Parameters("@CustomerID").Value = strID
 
         ' Execute command and retrieve results   
-        Dim myReader As SqlDataReader = sqlCmd.ExecuteReader()
+        Dim myReader As SqlDataReader = sqlCmd.ExecuteReader(CommandBehavior.CloseConnection)
 
         Return myReader
 
@@ -281,6 +287,9 @@ Public Class GetData
 
         ' Execute command and retrieve results   
         sqlDA.Fill(sqlDS)
+
+        ' Close data connection  
+        sqlCon.Close()
         GetCustomerData2 = sqlDS
     End Function
 
@@ -301,7 +310,7 @@ Public Class GetData
             End If
         End If
 
-        ' Closes the reader once the single row has been read.
+        ' Closes the reader, and with it the connection, once the single row has been read.
         SMDR.Close()
 
         Return strFieldData
@@ -322,7 +331,7 @@ Public Class GetData
         sqlCmd.Parameters("@SalesManID").Value = strID
 
         ' Execute command and retrieve results   
-        Dim myReader As SqlDataReader = sqlCmd.ExecuteReader()
+        Dim myReader As SqlDataReader = sqlCmd.ExecuteReader(CommandBehavior.CloseConnection)
 
         Return myReader
 

@@ -65,6 +65,18 @@ Public Class GetDataTests
         Assert.Equal("M999", strID)
     End Sub
 
+    ' More look-ups than the connection pool holds (100): each must give its connection back.
+    <Fact>
+    Public Sub LookUpsGiveTheirConnectionsBack()
+        For i As Integer = 0 To 100
+            Assert.Equal("永豐五金", oData.GetSupplierData("S001", "SupplierName"))
+            Assert.Equal("大同公司", oData.GetCustomerData("C001", "CustomerName"))
+            Assert.Equal("王小明", oData.GetSalesManData("M001", "ChineseName"))
+            Assert.Equal(1, oData.GetSupplierData2("87654321").Tables(0).Rows.Count)
+            Assert.Equal(2, oData.GetCustomerData2("12345678").Tables(0).Rows.Count)
+        Next
+    End Sub
+
     <Fact>
     Public Sub EarliestAndLatestDate()
         Assert.Null(oData.RunGetDate_SP("MIN", "sp_GetPurchaseDate"))
