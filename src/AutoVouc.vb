@@ -186,6 +186,7 @@ Public Class AutoVouc
             sdaPayablePurchase.Fill(myDataSet, "AccountPayableMaster")
         Catch myException As System.Exception
             Dim tmpStr As String = myException.Message
+            Throw
         End Try
         Return myDataSet
     End Function
@@ -196,10 +197,9 @@ Public Class AutoVouc
         ' Stays False when the table has no rows, so False does not by itself mean a failure.
         Ok = False
 
-        ' Tables(0) is whatever the most recent CreateDataSet_* call loaded, because all three
-        ' share myDataSet. The purchase set is rebuilt only when no purchase adapter exists, so
-        ' call CreateDataSet_Purchase right before this if another set was loaded since.
-        If sdaVouPurchase Is Nothing Or sdaVouPurchase Is Nothing Then
+        ' All three CreateDataSet_* calls share myDataSet, so the purchase set is rebuilt when no
+        ' purchase adapter exists or another set was loaded since.
+        If sdaVouPurchase Is Nothing Or myDataSet.Tables("PurchaseMaster") Is Nothing Then
             CreateDataSet_Purchase()
         End If
         Dim myConnection As SqlConnection
@@ -247,8 +247,9 @@ Public Class AutoVouc
             Dim myException As SqlException = ex
             Dim tmpstr As String = myException.Message
             Ok = False
+        Finally
+            myConnection.Close()
         End Try
-        myConnection.Close()
         Return Ok
     End Function
 
@@ -256,9 +257,8 @@ Public Class AutoVouc
         Dim Ok As New Boolean
         Dim myCommand As New SqlCommand
         Ok = False
-        ' Same rule as RunStoreProcedure: this reads whichever set was loaded last, and rebuilds
-        ' the delivery set only when it has no adapter yet.
-        If sdaVouDelivery Is Nothing Or sdaVouDelivery Is Nothing Then
+        ' Same rule as RunStoreProcedure for the delivery set.
+        If sdaVouDelivery Is Nothing Or myDataSet.Tables("DeliveryMaster") Is Nothing Then
             CreateDataSet_Delivery()
         End If
         Dim myConnection As SqlConnection
@@ -299,17 +299,17 @@ Public Class AutoVouc
             Dim myException As SqlException = ex
             Dim tmpstr As String = myException.Message
             Ok = False
+        Finally
+            myConnection.Close()
         End Try
-        myConnection.Close()
         Return Ok
     End Function
     Public Function RunStoreProcedure3() As Boolean
         Dim Ok As New Boolean
         Dim myCommand As New SqlCommand
         Ok = False
-        ' Same rule as RunStoreProcedure. If the payment query failed, the set has no table and
-        ' Tables(0) throws.
-        If sdaPayablePurchase Is Nothing Or sdaPayablePurchase Is Nothing Then
+        ' Same rule as RunStoreProcedure. If the payment query fails, its exception ends this.
+        If sdaPayablePurchase Is Nothing Or myDataSet.Tables("AccountPayableMaster") Is Nothing Then
             CreateDataSet_PayablePurchase()
         End If
         Dim myConnection As SqlConnection
@@ -344,8 +344,9 @@ Public Class AutoVouc
             Dim myException As SqlException = ex
             Dim tmpstr As String = myException.Message
             Ok = False
+        Finally
+            myConnection.Close()
         End Try
-        myConnection.Close()
         Return Ok
     End Function
 End Class

@@ -56,6 +56,9 @@ Public Class AutoVoucTests
     <Fact>
     Public Sub VouchersOfPurchasesAndAReturn()
         Assert.True(oVouc.RunStoreProcedure())
+        ' The delivery set loaded last, the purchase set is read again.
+        oVouc.CreateDataSet_Purchase()
+        oVouc.CreateDataSet_Delivery()
         Assert.True(oVouc.RunStoreProcedure())
         Assert.Equal("1151201001 2026-12-01 P001: 進貨 100.00/0.00; 進項稅額 5.00/0.00; 應付帳款 0.00/105.00 | " &
                      "1151216001 2026-12-16 P002: 應付帳款 21.00/0.00; 進貨 0.00/20.00; 進項稅額 0.00/1.00 | " &
