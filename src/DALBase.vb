@@ -74,18 +74,17 @@ Public MustInherit Class DALBase
         If CurrDataSet.HasChanges(DataRowState.Deleted) Then
             Try
                 If RunDeleteData(CurrDataSet) Then
-                    ' AcceptChanges commits every pending row in the DataSet, not only the deleted
-                    ' ones. The Added and Modified checks below then find no changes.
-                    CurrDataSet.AcceptChanges()
+                    ' Only the deleted rows are committed; added and modified rows stay for the
+                    ' phases below.
+                    EndChanges(CurrDataSet, DataViewRowState.Deleted, True)
                 Else
                     ' A False result keeps the pending changes and counts one error.
                     iErrors += 1
                 End If
             Catch ex As SystemException
                 iErrors += 1
-                ' RejectChanges undoes every pending change in the DataSet, so the later phases
-                ' find nothing to save.
-                CurrDataSet.RejectChanges()
+                ' Only the deletions are undone, so the later phases still save their rows.
+                EndChanges(CurrDataSet, DataViewRowState.Deleted, False)
                 ' The raw exception text is stored here without translation.
                 Me.SetErrorMsg("刪除資料發生錯誤:" & ex.Message)
             End Try
@@ -94,13 +93,13 @@ Public MustInherit Class DALBase
         If CurrDataSet.HasChanges(DataRowState.Added) Then
             Try
                 If RunAddData(CurrDataSet) Then
-                    CurrDataSet.AcceptChanges()
+                    EndChanges(CurrDataSet, DataViewRowState.Added, True)
                 Else    'False
                     iErrors += 1
                 End If
             Catch ex As SystemException
                 iErrors += 1
-                CurrDataSet.RejectChanges()
+                EndChanges(CurrDataSet, DataViewRowState.Added, False)
                 Me.SetErrorMsg("新增資料發生錯誤:" & ex.Message)
             End Try
         End If
@@ -108,13 +107,13 @@ Public MustInherit Class DALBase
         If CurrDataSet.HasChanges(DataRowState.Modified) Then
             Try
                 If RunModifyData(CurrDataSet) Then
-                    CurrDataSet.AcceptChanges()
+                    EndChanges(CurrDataSet, DataViewRowState.ModifiedCurrent, True)
                 Else
                     iErrors += 1
                 End If
             Catch ex As SystemException
                 iErrors += 1
-                CurrDataSet.RejectChanges()
+                EndChanges(CurrDataSet, DataViewRowState.ModifiedCurrent, False)
                 Me.SetErrorMsg("修改資料發生錯誤:" & ex.Message)
             End Try
         End If
@@ -125,6 +124,17 @@ Public MustInherit Class DALBase
 
         Return False
     End Function
+
+    ''' <summary>
+    ''' Accepts, or else rejects, only the rows in the given state, in every table of the DataSet.
+    ''' </summary>
+    Private Sub EndChanges(ByVal CurrDataSet As DataSet, ByVal rowState As DataViewRowState, ByVal accept As Boolean)
+        For Each tmpTable As DataTable In CurrDataSet.Tables
+            For Each tmpRow As DataRow In tmpTable.Select("", "", rowState)
+                If accept Then tmpRow.AcceptChanges() Else tmpRow.RejectChanges()
+            Next
+        Next
+    End Sub
 
     ''' <summary>
     ''' Links master to detail on the column named PKName, which both tables must have.

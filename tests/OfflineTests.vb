@@ -1,5 +1,5 @@
 ''' <summary>
-''' The jobs that need no database: V1, S1, S2, S3.
+''' The jobs that need no database: V1, S1, S2, S3, and the order in which UpdateData saves.
 ''' </summary>
 Public Class OfflineTests
 
@@ -30,6 +30,52 @@ Public Class OfflineTests
 
         Assert.Equal(1, detail.Select().Length)
         Assert.Equal("D2", CStr(detail.Select()(0)("DeliveryID")))
+    End Sub
+
+    ' A DALBase whose phases save nothing and note that they ran; its delete phase may throw.
+    Private Class PhaseLog
+        Inherits DALBase
+        Public Phases As String = ""
+        Public DeleteFails As Boolean
+        Public Overrides Function CreateDataSet() As DataSet
+            Dim ds As New DataSet
+            ds.Tables.Add("T").Columns.Add("K")
+            For Each strKey As String In {"1", "2", "3"}
+                ds.Tables(0).Rows.Add(strKey)
+            Next
+            ds.AcceptChanges()
+            ds.Tables(0).Rows(0).Delete()
+            ds.Tables(0).Rows(1)("K") = "22"
+            ds.Tables(0).Rows.Add("4")
+            Return ds
+        End Function
+        Protected Overrides Function RunDeleteData(ByRef inDS As DataSet) As Boolean
+            Phases &= "D"
+            If DeleteFails Then Throw New InvalidOperationException("fails")
+            Return True
+        End Function
+        Protected Overrides Function RunAddData(ByRef inDS As DataSet) As Boolean
+            Phases &= "A"
+            Return True
+        End Function
+        Protected Overrides Function RunModifyData(ByRef inDS As DataSet) As Boolean
+            Phases &= "M"
+            Return True
+        End Function
+        Protected Overrides Function UpdateDataSet(ByRef inDS As DataSet) As Boolean
+            Return True
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub EachPhaseSavesItsOwnRows()
+        Dim oLog As New PhaseLog
+        Assert.True(oLog.UpdateData(oLog.CreateDataSet()))
+        oLog.DeleteFails = True
+        Dim ds As DataSet = oLog.CreateDataSet()
+        Assert.False(oLog.UpdateData(ds))
+        Assert.Equal("DAMDAM", oLog.Phases)
+        Assert.Equal(New Object() {"1", "22", "3", "4"}, ds.Tables(0).Select().Select(Function(row) row("K")))
     End Sub
 
     <Fact>
