@@ -1,5 +1,5 @@
 ''' <summary>
-''' Accounting vouchers V2 to V4, through AutoVouc and the stand-in, under Taiwan's culture.
+''' Voucher numbers, lists and accounting vouchers, through AutoVouc and the stand-in, under Taiwan's culture.
 ''' </summary>
 Public Class AutoVoucTests
 

@@ -1,5 +1,5 @@
 ''' <summary>
-''' The look-ups L1 to L6, through GetData and the stand-in, on rows the tests write.
+''' The look-ups, through GetData and the stand-in, on rows the tests write.
 ''' </summary>
 Public Class GetDataTests
 

@@ -1,5 +1,6 @@
 ''' <summary>
-''' The jobs that need no database: V1, S1, S2, S3, and the order in which UpdateData saves.
+''' The jobs that need no database: dates, relations, the server name, error text, and the order
+''' in which UpdateData saves.
 ''' </summary>
 Public Class OfflineTests
 

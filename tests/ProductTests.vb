@@ -1,5 +1,5 @@
 ''' <summary>
-''' Product maintenance P1 to P4, through Product and the stand-in, and the failures of a save.
+''' Product maintenance, through Product and the stand-in, and the failures of a save.
 ''' </summary>
 Public Class ProductTests
 
