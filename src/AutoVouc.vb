@@ -185,14 +185,13 @@ Public Class AutoVouc
             '取得DataTable
             sdaPayablePurchase.Fill(myDataSet, "AccountPayableMaster")
         Catch myException As System.Exception
-            Dim tmpStr As String = myException.Message
             Throw
         End Try
         Return myDataSet
     End Function
 
     Public Function RunStoreProcedure() As Boolean
-        Dim Ok As New Boolean
+        Dim Ok As Boolean
         Dim myCommand As New SqlCommand
         ' Stays False when the table has no rows, so False does not by itself mean a failure.
         Ok = False
@@ -234,7 +233,7 @@ Public Class AutoVouc
                         .Parameters.Clear()
                         .Parameters.Add(New SqlParameter("@SourceID", SqlDbType.NVarChar, 10))
                         .Parameters.Add(New SqlParameter("@VoucDate", SqlDbType.NVarChar, 10))
-                        .Parameters("@SourceID").Value = tmpstrSourceID.ToString
+                        .Parameters("@SourceID").Value = tmpstrSourceID
                         .Parameters("@VoucDate").Value = tmpstrDate
                         ' Each row runs in its own call with no transaction around the loop. A
                         ' SqlException ends the loop, and the rows before it have already run.
@@ -244,8 +243,6 @@ Public Class AutoVouc
                 End If
             Next
         Catch ex As System.Data.SqlClient.SqlException
-            Dim myException As SqlException = ex
-            Dim tmpstr As String = myException.Message
             Ok = False
         Finally
             myConnection.Close()
@@ -254,7 +251,7 @@ Public Class AutoVouc
     End Function
 
     Public Function RunStoreProcedure2() As Boolean
-        Dim Ok As New Boolean
+        Dim Ok As Boolean
         Dim myCommand As New SqlCommand
         Ok = False
         ' Same rule as RunStoreProcedure for the delivery set.
@@ -288,7 +285,7 @@ Public Class AutoVouc
                         .Parameters.Clear()
                         .Parameters.Add(New SqlParameter("@SourceID", SqlDbType.NVarChar, 10))
                         .Parameters.Add(New SqlParameter("@VoucDate", SqlDbType.NVarChar, 10))
-                        .Parameters("@SourceID").Value = tmpstrSourceID.ToString
+                        .Parameters("@SourceID").Value = tmpstrSourceID
                         .Parameters("@VoucDate").Value = tmpstrDate
                         .ExecuteNonQuery()
                         Ok = True
@@ -296,8 +293,6 @@ Public Class AutoVouc
                 End If
             Next
         Catch ex As System.Data.SqlClient.SqlException
-            Dim myException As SqlException = ex
-            Dim tmpstr As String = myException.Message
             Ok = False
         Finally
             myConnection.Close()
@@ -305,7 +300,7 @@ Public Class AutoVouc
         Return Ok
     End Function
     Public Function RunStoreProcedure3() As Boolean
-        Dim Ok As New Boolean
+        Dim Ok As Boolean
         Dim myCommand As New SqlCommand
         Ok = False
         ' Same rule as RunStoreProcedure. If the payment query fails, its exception ends this.
@@ -333,7 +328,7 @@ Public Class AutoVouc
                         .Parameters.Clear()
                         .Parameters.Add(New SqlParameter("@SourceID", SqlDbType.NVarChar, 10))
                         .Parameters.Add(New SqlParameter("@VoucDate", SqlDbType.NVarChar, 10))
-                        .Parameters("@SourceID").Value = tmpstrSourceID.ToString
+                        .Parameters("@SourceID").Value = tmpstrSourceID
                         .Parameters("@VoucDate").Value = tmpstrDate
                         .ExecuteNonQuery()
                         Ok = True
@@ -341,8 +336,6 @@ Public Class AutoVouc
                 End If
             Next
         Catch ex As System.Data.SqlClient.SqlException
-            Dim myException As SqlException = ex
-            Dim tmpstr As String = myException.Message
             Ok = False
         Finally
             myConnection.Close()
