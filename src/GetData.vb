@@ -43,7 +43,7 @@ Public Class GetData
             For i As Integer = 0 To sqlDR.FieldCount - 1
                 ' A database NULL leaves the slot as an empty string.
                 strName(i) = ""
-                Select Case CStr(sqlDR.GetFieldType(i).Name)
+                Select Case sqlDR.GetFieldType(i).Name
                     Case "Decimal", "Double", "Single"
                         If Not sqlDR.IsDBNull(i) Then
                             If Not IsNothing(sqlDR.GetValue(i)) Then
@@ -94,7 +94,7 @@ Public Class GetData
         If sqlDR.Read() Then
             For i As Integer = 0 To sqlDR.FieldCount - 1
                 strName(i) = ""
-                Select Case CStr(sqlDR.GetFieldType(i).Name)
+                Select Case sqlDR.GetFieldType(i).Name
                     Case "Decimal", "Double", "Single"
                         If Not sqlDR.IsDBNull(i) Then
                             If Not IsNothing(sqlDR.GetValue(i)) Then

@@ -74,7 +74,7 @@ Partial Public Class Product
         End With
 
 
-        sdaProducts.Fill(CType(ds, DataSet), "Product")
+        sdaProducts.Fill(ds, "Product")
         '----- Sets the InsertCommand, UpdateCommand, -----
         '----- and DeleteCommand properties -----
         SetSqlCommand()
