@@ -43,10 +43,8 @@ Public MustInherit Class DALBase
     End Sub
 
     Protected Sub SetErrorMsg(ByVal messageText As String, ByVal messageNo As Integer)
-        Dim strReturnMessage As StringBuilder
         Dim oErrMsg As ErrorCatch
         oErrMsg = New ErrorCatch
-        strReturnMessage = New StringBuilder
         ' The text is translated through ErrorCatch according to the SQL Server error number.
         _MessageList.Append(oErrMsg.ShowErrorMsgBox(messageNo, messageText))
     End Sub

@@ -16,32 +16,31 @@ Public Class ErrorCatch
 
     Private Function ErrorProcess(ByVal ErrNumber As Integer, ByVal ErrMessage As String) As String
         Dim strErrorMessage As StringBuilder = New StringBuilder
-        Dim strReturnMessage As String
         Dim strTableName As String
         Dim strFieldName As String
-        Dim iTemp As Integer
-        Dim iTemp2 As Integer
+        Dim iStart As Integer
+        Dim iEnd As Integer
 
         Select Case ErrNumber
             ' Table and column names are cut out of the localized server message. The message must
             ' contain "資料表" and "column", each followed by a name ending in a single quote.
             Case 547    '一筆資料還存在其他Table中
                 ' The table name starts five characters past the start of the marker.
-                iTemp = ErrMessage.IndexOf("資料表") + 5
-                iTemp2 = ErrMessage.IndexOf("'", iTemp)
-                strTableName = FormatTableName(ErrMessage.Substring(iTemp, (iTemp2 - iTemp)))
+                iStart = ErrMessage.IndexOf("資料表") + 5
+                iEnd = ErrMessage.IndexOf("'", iStart)
+                strTableName = FormatTableName(ErrMessage.Substring(iStart, (iEnd - iStart)))
                 ' "column" is six letters, so +8 skips two more characters before the name.
-                iTemp = ErrMessage.IndexOf("column") + 8
-                iTemp2 = ErrMessage.IndexOf("'", iTemp)
-                strFieldName = GetCHFieldName(ErrMessage.Substring(iTemp, (iTemp2 - iTemp)))
+                iStart = ErrMessage.IndexOf("column") + 8
+                iEnd = ErrMessage.IndexOf("'", iStart)
+                strFieldName = GetCHFieldName(ErrMessage.Substring(iStart, (iEnd - iStart)))
 
                 strErrorMessage.Append("刪除失敗！因為【" & strTableName & "】裡有")
                 strErrorMessage.Append("這個" & strFieldName & "的資料！")
             Case 515    '輸入的資料不合法
                 ' The column name is cut the same way, starting five characters past "資料行".
-                iTemp = ErrMessage.IndexOf("資料行") + 5
-                iTemp2 = ErrMessage.IndexOf("'", iTemp)
-                strFieldName = GetCHFieldName(ErrMessage.Substring(iTemp, (iTemp2 - iTemp)))
+                iStart = ErrMessage.IndexOf("資料行") + 5
+                iEnd = ErrMessage.IndexOf("'", iStart)
+                strFieldName = GetCHFieldName(ErrMessage.Substring(iStart, (iEnd - iStart)))
 
                 strErrorMessage.Append("存取失敗！因為【" & strFieldName & "】輸入錯誤！")
 
@@ -56,8 +55,7 @@ Public Class ErrorCatch
 
         End Select
 
-        strReturnMessage = strErrorMessage.ToString
-        Return strReturnMessage
+        Return strErrorMessage.ToString
     End Function
 
     ''' <summary>
